@@ -11,9 +11,10 @@ Namespace Passwordstate
         Public Shared Function IsIpAddressValid(ByVal ip As String) As Boolean
             Dim allowedIPRanges As String = HttpContext.Current.Session("AllowedIPRanges")
             If allowedIPRanges = "" Then Return True
+            Dim key As String = SortKey(ip)
             For Each entry As String In allowedIPRanges.Split(","c)
                 Dim bounds() As String = entry.Split("-"c)
-                If SortKey(bounds(0)) <= SortKey(ip) AndAlso SortKey(ip) <= SortKey(bounds(bounds.Length - 1)) Then Return True
+                If SortKey(bounds(0)) <= key AndAlso key <= SortKey(bounds(bounds.Length - 1)) Then Return True
             Next
             Return False
         End Function
