@@ -93,7 +93,7 @@ Public Class SignInPageTests
     <Fact>
     Public Sub SignedResponseForKnownUserSignsIn()
         Configure()
-        Assert.Equal("200", Post())
+        Assert.Equal("/error/samlerror.aspx", Post())
         Assert.Equal("/", Post(Signed()))
         Assert.Equal("/", Post())
         NewSession()
@@ -104,7 +104,7 @@ Public Class SignInPageTests
     Public Sub SecondFactorTakesOverWithoutSigningIn()
         Configure("PostSAMLAuthentication", "2")
         Assert.Equal("/logins/forms/duo.aspx?a=1", Post(Signed(), "?a=1"))
-        Assert.Equal("200", Post())
+        Assert.Equal("/error/samlerror.aspx", Post())
         Configure("PostSAMLAuthentication", "10", "FormsBasedAuthentication", "False")
         Assert.Equal("/logins/yubikey.aspx?a=1", Post(Signed(), "?a=1"))
     End Sub
@@ -116,9 +116,9 @@ Public Class SignInPageTests
         Assert.Equal("/error/samlaudiencecheck.aspx", Post(Signed("https://elsewhere.test")))
         Dim log As String = Path.Combine(site.Root, "src/App_Data/debug.log")
         Dim logged As Integer = File.ReadAllLines(log).Length
-        Assert.Equal("200", Post(Altered()))
+        Assert.Equal("/error/samlerror.aspx", Post(Altered()))
         Assert.Contains("signature", File.ReadAllLines(log).Skip(logged).Single())
-        Assert.Equal("200", Post())
+        Assert.Equal("/error/samlerror.aspx", Post())
         Configure("SAMLAudienceRestriction", "")
         Assert.Equal("/", Post(Signed("https://elsewhere.test")))
     End Sub
@@ -133,10 +133,11 @@ Public Class SignInPageTests
     End Sub
 
     <Fact>
-    Public Sub LegacyPathRefusesAnAlteredResponse()
+    Public Sub LegacyPathRefusesAlteredResponsesAndUnknownUsers()
         Configure("SAMLLegacyCode", "True")
         Assert.Equal("/error/samlerror.aspx", Post(Altered()))
+        Assert.Equal("/error/samlusernotfound.aspx", Post(Signed(nameId:="nobody")))
         Configure()
-        Assert.Equal("200", Post())
+        Assert.Equal("/error/samlerror.aspx", Post())
     End Sub
 End Class

@@ -139,6 +139,7 @@ Partial Class logins_saml_default
                 HttpContext.Current.Session("stacktrace") = ex.StackTrace.ToString()
 
                 Passwordstate.Common.AddDebugInfoData("General Error", "Error Code = " & ex.Message.ToString & ", StackTrace = " & ex.StackTrace.ToString, "Error")
+                Response.Redirect("/error/samlerror.aspx", False)
             End If
         End Try
     End Sub
@@ -153,7 +154,9 @@ Partial Class logins_saml_default
         If objXmlResponse.IsValid(Session("SAMLCertType")) Then
             Session("ReturnedSAMLNameID") = objXmlResponse.GetNameID()
 
-            Passwordstate.Authenticate.QueryUserAfterSAMLAuthentication(Session("ReturnedSAMLNameID"))
+            If Not Passwordstate.Authenticate.QueryUserAfterSAMLAuthentication(Session("ReturnedSAMLNameID")) Then
+                HttpContext.Current.Response.Redirect("/error/samlusernotfound.aspx", True)
+            End If
 
             Passwordstate.SystemSetting.QuerySystemSettings()
 
