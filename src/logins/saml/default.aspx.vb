@@ -93,8 +93,7 @@ Partial Class logins_saml_default
 
             SAMLServiceProvider.ReceiveSSO(Request, isPassive, Session("SAMLIDPIssuerURL"), relayState, userName, authenticationParams, partnerIdPName)
 
-            Dim sAMLResponse = New System.Text.UTF8Encoding
-            LoadXml(sAMLResponse.GetString(System.Convert.FromBase64String(Request.Form("SAMLResponse"))))
+            LoadXml(New System.Text.UTF8Encoding().GetString(System.Convert.FromBase64String(Request.Form("SAMLResponse"))))
             Session("ReturnedSAMLNameID") = userName
 
             If Passwordstate.Authenticate.QueryUserAfterSAMLAuthentication(Session("ReturnedSAMLNameID")) Then
@@ -275,11 +274,9 @@ Partial Class logins_saml_default
         ns.AddNamespace("saml", "urn:oasis:names:tc:SAML:2.0:assertion")
         ns.AddNamespace("samlp", "urn:oasis:names:tc:SAML:2.0:protocol")
 
-        Dim auth As XmlNode = xmlDoc.SelectSingleNode("/samlp:Response/saml:Assertion/saml:Subject/saml:NameID", ns)
+        Dim NameID As XmlNode = xmlDoc.SelectSingleNode("/samlp:Response/saml:Assertion/saml:Subject/saml:NameID", ns)
 
-        Dim NameID As String = auth.InnerText
-
-        Return NameID
+        Return NameID.InnerText
     End Function
 
 End Class
