@@ -60,11 +60,11 @@ Partial Class logins_saml_default
     Public Sub ProcessSAMLAuthentication()
         Try
 
-            Dim SAMLCertThumbprint As String = Session("SAMLCertificate")
-            SAMLCertThumbprint = SAMLCertThumbprint.Replace("-", "") _
+            Dim SAMLCertificate As String = Session("SAMLCertificate")
+            SAMLCertificate = SAMLCertificate.Replace("-", "") _
             .Replace("BEGIN CERTIFICATE", "") _
             .Replace("END CERTIFICATE", "")
-            Session("SAMLCertificate") = SAMLCertThumbprint
+            Session("SAMLCertificate") = SAMLCertificate
 
             Dim disableAudienceRestrictionCheck As Boolean = True
             If Not Session("SAMLAudienceRestriction") = "" Then
