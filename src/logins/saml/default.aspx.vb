@@ -131,13 +131,13 @@ Partial Class logins_saml_default
             Session.Remove("SAMLAudienceRestriction")
             Session.Remove("ReturnedSAMLNameID")
 
-            If ex.Message.ToString().ToLower().Contains("audience restriction") Then
+            If ex.Message.ToLower().Contains("audience restriction") Then
                 Response.Redirect("/error/samlaudiencecheck.aspx", True)
             Else
-                HttpContext.Current.Session("ErrorCode") = ex.Message.ToString()
-                HttpContext.Current.Session("stacktrace") = ex.StackTrace.ToString()
+                HttpContext.Current.Session("ErrorCode") = ex.Message
+                HttpContext.Current.Session("stacktrace") = ex.StackTrace
 
-                Passwordstate.Common.AddDebugInfoData("General Error", "Error Code = " & ex.Message.ToString & ", StackTrace = " & ex.StackTrace.ToString, "Error")
+                Passwordstate.Common.AddDebugInfoData("General Error", "Error Code = " & ex.Message & ", StackTrace = " & ex.StackTrace, "Error")
                 Response.Redirect("/error/samlerror.aspx", False)
             End If
         End Try
