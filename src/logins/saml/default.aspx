@@ -1,2 +1,2 @@
-<%@ Page Inherits="logins_saml_default" %>
+<%@ Page AutoEventWireup="false" Inherits="logins_saml_default" %>
 <form id="form1" runat="server"></form>

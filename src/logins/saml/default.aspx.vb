@@ -11,7 +11,7 @@ Partial Class logins_saml_default
 
     Public xmlDoc As XmlDocument
 
-    Protected Sub Page_Load2(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+    Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         'Aditional check on Denied IP Addresses
         If Not Page.IsPostBack Then
 
